@@ -140,7 +140,7 @@ Public Class filedel
             MessageBox.Show("title が空欄です", "エラー")
             Environment.Exit(6)
         ElseIf befmes = "" Then
-            MessageBox.Show("before_massage が空欄です", "エラー")
+            MessageBox.Show("before_message が空欄です", "エラー")
             Environment.Exit(6)
         ElseIf a_mes1 = "" Then
             MessageBox.Show("after_message1 が空欄です", "エラー")
