@@ -3,7 +3,7 @@
 ''' confirmation, deletes the target, and exits with a code for each outcome.
 ''' </summary>
 Public Class filedel
-    Private Declare Function SHGetFolderPath Lib "shfolder" Alias "SHGetFolderPathA" (ByVal hwndOwner As IntPtr, ByVal nFolder As IntPtr, ByVal hToken As IntPtr, ByVal dwFlags As IntPtr, ByVal pszPath As String) As IntPtr
+    Private Declare Function SHGetFolderPath Lib "shfolder" Alias "SHGetFolderPathA" (ByVal hwndOwner As IntPtr, ByVal nFolder As IntPtr, ByVal hToken As IntPtr, ByVal dwFlags As IntPtr, ByVal pszPath As String) As Integer
     Private Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As IntPtr, ByVal lpFileName As String) As IntPtr
     Private Declare Function GetPrivateProfileInt Lib "kernel32" Alias "GetPrivateProfileIntA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal nDefault As IntPtr, ByVal lpFileName As String) As IntPtr
 
@@ -95,13 +95,16 @@ Public Class filedel
                 MessageBox.Show("csidl 値が不正です", "エラー")
                 Environment.Exit(6)
             End If
-            ' Only the single-character values "." and "/" are rejected here; longer paths go on
-            ' to the checks below.
+            ' Only the single-character values ".", "/" and "\" are rejected here; longer paths go
+            ' on to the checks below.
             If Len(path) = 1 And Mid(path, 1, 1) = "." Then
                 MessageBox.Show("pathに . のみの使用はできません", "エラー")
                 Environment.Exit(-1)
             ElseIf Len(path) = 1 And Mid(path, 1, 1) = "/" Then
                 MessageBox.Show("pathに / のみの使用はできません", "エラー")
+                Environment.Exit(-1)
+            ElseIf Len(path) = 1 And Mid(path, 1, 1) = "\" Then
+                MessageBox.Show("pathに \ のみの使用はできません", "エラー")
                 Environment.Exit(-1)
             End If
             longCsidl = Long.Parse(csidl)
@@ -207,6 +210,9 @@ Public Class filedel
                             Environment.Exit(-1)
                         Case E_INVALIDARG
                             MessageBox.Show(a_mes3 + vbNewLine + "無効なcsidl値です", title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            Environment.Exit(-1)
+                        Case Else
+                            MessageBox.Show(a_mes3, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                             Environment.Exit(-1)
                     End Select
                 Else

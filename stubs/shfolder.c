@@ -11,9 +11,10 @@
 #define S_FALSE 1
 #define E_INVALIDARG ((int32_t)0x80070057)
 
-/* Writes the folder of csidl into path, a MAX_PATH buffer. Returns S_OK, S_FALSE where the folder
-   doesn't exist, or E_INVALIDARG, sign-extended, for a CSIDL not in the table. */
-intptr_t SHGetFolderPathA(intptr_t owner, intptr_t csidl, intptr_t token, intptr_t flags, char *path)
+/* Writes the folder of csidl into path, a MAX_PATH buffer. Returns the HRESULT, 32 bits as in
+   Windows: S_OK, S_FALSE where the folder doesn't exist, or E_INVALIDARG for a CSIDL not in the
+   table. */
+int32_t SHGetFolderPathA(intptr_t owner, intptr_t csidl, intptr_t token, intptr_t flags, char *path)
 {
     const char *home = getenv("HOME"), *below;
     struct stat st;

@@ -116,6 +116,7 @@ Public Class DelfileTests
     <InlineData("2x", "Vendor", "before", 6)>
     <InlineData("", "/opt/Vendor/App", "", 6)>
     <InlineData("", "/opt/../App", "before", 255)>
+    <InlineData("28", "\", "before", 255)>
     <InlineData("", "C:\", "before", 255)>
     <InlineData("", "", "before", 255)>
     Public Sub RefusesSettingsBeforeAsking(csidl As String, folder As String, befmes As String, code As Integer)
