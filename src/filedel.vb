@@ -74,7 +74,6 @@ Public Class filedel
         Dim a_mes2 As String
         Dim a_mes3 As String
         Dim cancel As String
-        Dim tmp As IntPtr
         Dim Retcode As Integer = 0
         ' Exit codes: 2 for a missing ini, 6 for an invalid or blank setting, -1 for a rejected
         ' path or a missing target, 3 and 5 for delete failures, 0 for cancel.
@@ -166,8 +165,7 @@ Public Class filedel
                     ' Owner, token and flags are 0, which asks for the folder's current path for
                     ' the current user. S_FALSE means the ID is valid but the folder does not
                     ' exist.
-                    tmp = SHGetFolderPath(0, longCsidl, 0, 0, strPaz)
-                    Select Case tmp
+                    Select Case SHGetFolderPath(0, longCsidl, 0, 0, strPaz)
                         Case S_OK
                             strPaz = Strings.Left(strPaz, InStr(1, strPaz, vbNullChar) - 1) 'パスの取得
                             ' The configured path is appended below the special folder, e.g.
