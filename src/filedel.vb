@@ -64,7 +64,7 @@ Public Class filedel
     Private Sub filedel_load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim csidl As String = ""
         Dim path As String
-        Dim strPaz As String
+        Dim strPath As String
         ' -1 marks absolute-path mode; IsDigit admits no sign, so a parsed csidl is never
         ' negative.
         Dim longCsidl As Long = -1
@@ -161,22 +161,22 @@ Public Class filedel
             Case DialogResult.Yes
                 If longCsidl <> -1 Then
                     ' SHGetFolderPath needs a buffer of at least MAX_PATH characters.
-                    strPaz = New String(ChrW(0), MAX_PATH)
+                    strPath = New String(ChrW(0), MAX_PATH)
                     ' Owner, token and flags are 0, which asks for the folder's current path for
                     ' the current user. S_FALSE means the ID is valid but the folder does not
                     ' exist.
-                    Select Case SHGetFolderPath(0, longCsidl, 0, 0, strPaz)
+                    Select Case SHGetFolderPath(0, longCsidl, 0, 0, strPath)
                         Case S_OK
-                            strPaz = Strings.Left(strPaz, InStr(1, strPaz, vbNullChar) - 1) 'パスの取得
+                            strPath = Strings.Left(strPath, InStr(1, strPath, vbNullChar) - 1) 'パスの取得
                             ' The configured path is appended below the special folder, e.g.
                             ' "C:\ProgramData" + "\" + "App\Data".
-                            strPaz = strPaz + "\" + path
-                            If System.IO.Directory.Exists(strPaz) Then
+                            strPath = strPath + "\" + path
+                            If System.IO.Directory.Exists(strPath) Then
                                 'パスが存在するとき
                                 Try
                                     ' The recursive delete removes every file and subfolder under
                                     ' the target.
-                                    System.IO.Directory.Delete(strPaz, True)
+                                    System.IO.Directory.Delete(strPath, True)
                                 Catch ex As ArgumentNullException
                                     MessageBox.Show(a_mes3 + vbNewLine + "フォルダが指定されていません", title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                     Environment.Exit(6)
